@@ -115,7 +115,7 @@ Module Module1
             Dim headerColumns2() As String = Split(Replace(Replace(Replace(line2 + line3 + line4 + line5 + line6, vbCrLf, ""), "OFF,", "OFF/"), "dB,", "dB/"), ",")
             Dim row As String
             Dim header As New System.Collections.Specialized.StringDictionary
-            For Each sample2key As Object In sample2headers.Keys
+            For sample2key As Integer = 0 To sample2headers.Count - 1
                 Dim sample2value As String = sample2headers(sample2key)
                 ' "NA" and "TBD" are fill markers, not header text, so they are never searched
                 ' for.
@@ -132,8 +132,8 @@ Module Module1
                                 ' Add throws on a duplicate column index. Because Exit For sits
                                 ' inside the Try, a failed Add keeps searching, so a second key
                                 ' with the same header text (8 and 22 "eNB OAM VLAN") takes the
-                                ' next matching column. Keys enumerate in hash order, not 0 to 57,
-                                ' so which key gets the first match is not fixed.
+                                ' next matching column. Keys are searched in order 0 to 57, so
+                                ' the Source key takes the first match and its Target key the next.
                                 header.Add(CStr(idx), CStr(sample2key))
                                 Exit For
                             Catch
