@@ -150,7 +150,7 @@ Module Module1
                 End If
                 row = sampleFile.ReadLine
                 Dim Columns() As String = Split(row, ",")
-                Dim newRow(58) As String
+                Dim newRow(57) As String
                 For item As Integer = 0 To Columns.Count - 1
                     If header.ContainsKey(CStr(item)) Then
                         ' The stored value is the output position as a string, converted back to
@@ -216,18 +216,18 @@ Module Module1
                 End If
                 row = sampleFile.ReadLine
                 Dim Columns() As String = Split(row, ",")
-                Dim newRow(58) As String
+                Dim newRow(57) As String
                 For item As Integer = 0 To Columns.Count - 1
                     If header.ContainsKey(CStr(item)) Then
-                        ' A mapped source column 1 or 18 is written to both output columns 1 and
+                        ' A column mapped to key 1 or 18 is written to both output columns 1 and
                         ' 18, since only one of the two "SITE-NAME" keys can hold a column.
-                        If item = 18 Or item = 1 Then
+                        If header(CStr(item)) = "18" Or header(CStr(item)) = "1" Then
                             newRow(1) = Columns(item)
                             newRow(18) = Columns(item)
-                        ElseIf item = 35 Then                   'band
-                            ' The value is split into two 2-character halves for columns 44 and
-                            ' 45, e.g. "ABCD" gives "AB" and "CD"; a value shorter than 3
-                            ' characters leaves column 45 empty.
+                        ElseIf header(CStr(item)) = "44" Or header(CStr(item)) = "45" Then   'diversity
+                            ' The "Diversity" value, mapped to key 44 or 45, is split into two
+                            ' 2-character halves for columns 44 and 45, e.g. "ABCD" gives "AB"
+                            ' and "CD"; a value shorter than 3 characters leaves column 45 empty.
                             newRow(44) = Mid(Columns(item), 1, 2)
                             newRow(45) = Mid(Columns(item), 3, 2)
                         Else
@@ -250,16 +250,19 @@ Module Module1
 
         Try
             ' False overwrites any existing file instead of appending.
-            Dim newCSV As System.IO.StreamWriter = _
+            Using newCSV As System.IO.StreamWriter = _
      My.Computer.FileSystem.OpenTextFileWriter( _
      My.Computer.FileSystem.SpecialDirectories.Desktop & "\consolidated-XLSX.csv", False)
-            ' This header's column order must match keys 0 to 57 of both header maps.
-            newCSV.WriteLine(Replace("Market Name,Cascade,FDD/TDD,Sector ID,Source_eNB Name,Source_eNB ID,Source_LSM,Source_Cell ID,Source_eNB OAM VLAN ,Source_eNB OAM VLAN prefix (/30),Source_OAM GW IP,Source_eNB OAM IP,Source_eNB S&B VLAN,Source_eNB S&B VLAN   prefix (/30) ,Source_S&B GW IP  ,Source_eNB S&B IP,Source_BH Port,Source_Cabinet_Type,Target_eNB Name,Target_eNB ID,Target_LSM,Target_Cell ID,Target_eNB OAM VLAN ,Target_eNB OAM VLAN prefix (/30)            ,Target_OAM GW IP ,Target_eNB OAM IP,Target_eNB S&B VLAN,Target_eNB S&B VLAN   prefix (/30) ,Target_S&B GW IP  ,Target_eNB S&B IP,Target_BH Port,Target_Cabinet_Type,TAC(Hex),PCI,RACH,Band,DL Center Freq MHz,UL Center Freq MHz,Bandwidth (MHz),EARFCN_DL,EARFCN_UL,Start EARFCN1,Start EARFCN2,MME IP,Tx Diversity,Rx Diveristy,Tx Path Assignment (AB/CD/ABCD/ABCDEFGH),Attenuation/Path,RS Boost (Option - OFF/3dB/6 dB/1.2 dB/4.2 dB),EAIU_Type,EAIU SN,Expansion Cabinet,RRH Type,RRH subtype,No. of ALD,Electrical Tilt,Output Power (watt),Center Line (Ft)", vbCrLf, ""))
-            For Each row In consolidated
-                newCSV.WriteLine(row)
-            Next
-            newCSV.Close()
-        Catch
+                ' This header's column order must match keys 0 to 57 of both header maps.
+                newCSV.WriteLine(Replace("Market Name,Cascade,FDD/TDD,Sector ID,Source_eNB Name,Source_eNB ID,Source_LSM,Source_Cell ID,Source_eNB OAM VLAN ,Source_eNB OAM VLAN prefix (/30),Source_OAM GW IP,Source_eNB OAM IP,Source_eNB S&B VLAN,Source_eNB S&B VLAN   prefix (/30) ,Source_S&B GW IP  ,Source_eNB S&B IP,Source_BH Port,Source_Cabinet_Type,Target_eNB Name,Target_eNB ID,Target_LSM,Target_Cell ID,Target_eNB OAM VLAN ,Target_eNB OAM VLAN prefix (/30)            ,Target_OAM GW IP ,Target_eNB OAM IP,Target_eNB S&B VLAN,Target_eNB S&B VLAN   prefix (/30) ,Target_S&B GW IP  ,Target_eNB S&B IP,Target_BH Port,Target_Cabinet_Type,TAC(Hex),PCI,RACH,Band,DL Center Freq MHz,UL Center Freq MHz,Bandwidth (MHz),EARFCN_DL,EARFCN_UL,Start EARFCN1,Start EARFCN2,MME IP,Tx Diversity,Rx Diveristy,Tx Path Assignment (AB/CD/ABCD/ABCDEFGH),Attenuation/Path,RS Boost (Option - OFF/3dB/6 dB/1.2 dB/4.2 dB),EAIU_Type,EAIU SN,Expansion Cabinet,RRH Type,RRH subtype,No. of ALD,Electrical Tilt,Output Power (watt),Center Line (Ft)", vbCrLf, ""))
+                For Each row In consolidated
+                    newCSV.WriteLine(row)
+                Next
+            End Using
+        Catch ex As Exception
+            ' A file that cannot be written is reported and the program ends with exit code 1.
+            Console.Error.WriteLine(ex.Message)
+            Environment.Exit(1)
         End Try
         End
     End Sub
