@@ -13,7 +13,7 @@ Module Module1
     Dim sample2headers As New System.Collections.Specialized.StringDictionary
 
     Sub Main()
-        Call buildSample1Headers()
+        Call buildHeaders()
         Call consolidate()
     End Sub
 
@@ -287,7 +287,7 @@ Module Module1
     ''' looked up in that format's source file; the text must match the source exactly, spelling
     ''' included.
     ''' </summary>
-    Sub buildSample1Headers()
+    Sub buildHeaders()
         With sample1headers
             .Add(0, "Market (Satalite Location)")   ' 0
             .Add(1, "SITE-NAME")                    ' 1
