@@ -19,8 +19,8 @@ Module Module1
 
     Sub consolidate()
         Dim XlApp As New Excel.Application
-        Dim XlBooks As Excel.Workbook
-        Dim XlWorksheets As Excel.Worksheet
+        Dim XlBook As Excel.Workbook
+        Dim XlWorksheet As Excel.Worksheet
         Dim directoryName As String
         Dim filename() As String
         Dim xlsConverted As Boolean = True
@@ -60,16 +60,16 @@ Module Module1
             Try
                 ' Any failure while opening or saving skips the rest of that workbook with no
                 ' message.
-                XlBooks = XlApp.Workbooks.Open(oneFile)
-                numSheets = XlBooks.Sheets.Count
+                XlBook = XlApp.Workbooks.Open(oneFile)
+                numSheets = XlBook.Sheets.Count
                 For itr = 1 To numSheets
-                    XlWorksheets = XlBooks.Worksheets.Item(itr)
+                    XlWorksheet = XlBook.Worksheets.Item(itr)
                     ' Each sheet becomes a file named after the workbook plus its 1-based sheet
                     ' number, e.g. "site.xlsx" sheet 2 gives "site.xlsx2.csv", which the *.csv
                     ' search below picks up.
-                    XlWorksheets.SaveAs(oneFile & CStr(itr) & ".csv", FileFormat:=XlFileFormat.xlCSV)
+                    XlWorksheet.SaveAs(oneFile & CStr(itr) & ".csv", FileFormat:=XlFileFormat.xlCSV)
                 Next
-                XlBooks.Close()
+                XlBook.Close()
             Catch
             End Try
         Next
@@ -83,13 +83,13 @@ Module Module1
 
             Console.WriteLine(oneFile)
             Try
-                XlBooks = XlApp.Workbooks.Open(oneFile)
-                numSheets = XlBooks.Sheets.Count
+                XlBook = XlApp.Workbooks.Open(oneFile)
+                numSheets = XlBook.Sheets.Count
                 For itr = 1 To numSheets
-                    XlWorksheets = XlBooks.Worksheets.Item(itr)
-                    XlWorksheets.SaveAs(oneFile & CStr(itr) & ".csv", FileFormat:=XlFileFormat.xlCSV)
+                    XlWorksheet = XlBook.Worksheets.Item(itr)
+                    XlWorksheet.SaveAs(oneFile & CStr(itr) & ".csv", FileFormat:=XlFileFormat.xlCSV)
                 Next
-                XlBooks.Close()
+                XlBook.Close()
             Catch
             End Try
         Next
