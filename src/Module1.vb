@@ -23,7 +23,6 @@ Module Module1
         Dim XlWorksheet As Excel.Worksheet
         Dim directoryName As String
         Dim filename() As String
-        Dim xlsConverted As Boolean = True
 
 
         consolidated = New Collection
@@ -99,10 +98,8 @@ Module Module1
         ' ********************************************************
 
         'sample2
-        Dim sample2IsOpen As Boolean = True
         directoryName = My.Computer.FileSystem.SpecialDirectories.Desktop & "\xlsx\sample2"
         filename = Directory.GetFiles(directoryName, "*.csv", SearchOption.TopDirectoryOnly)
-        Dim sample2(58) As String
         For Each oneFile As String In filename
             Dim sampleFile As StreamReader = My.Computer.FileSystem.OpenTextFileReader(oneFile)
             Dim line1 As String = sampleFile.ReadLine
@@ -111,7 +108,6 @@ Module Module1
             Dim line4 As String = sampleFile.ReadLine
             Dim line5 As String = sampleFile.ReadLine
             Dim line6 As String = sampleFile.ReadLine
-            Dim headerColumns() As String = Split(Replace(line1, vbCrLf, ""), ",")
             Dim headerColumns2() As String = Split(Replace(Replace(Replace(line2 + line3 + line4 + line5 + line6, vbCrLf, ""), "OFF,", "OFF/"), "dB,", "dB/"), ",")
             Dim row As String
             Dim header As New System.Collections.Specialized.StringDictionary
@@ -178,11 +174,9 @@ Module Module1
         ' ********************************************************
         '   Columns using sample 1 header
         ' ********************************************************
-        Dim sample1IsOpen As Boolean = True
 
         directoryName = My.Computer.FileSystem.SpecialDirectories.Desktop & "\xlsx\sample1"
         filename = Directory.GetFiles(directoryName, "*.csv", SearchOption.TopDirectoryOnly)
-        Dim sample1(58) As String
         For Each oneFile As String In filename
             Dim sampleFile As StreamReader = My.Computer.FileSystem.OpenTextFileReader(oneFile)
             Dim line1 As String = sampleFile.ReadLine
